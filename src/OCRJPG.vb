@@ -49,7 +49,7 @@ Module OCRJPG
 
             Call LogEntry(strCatalogID, LogLevel.LowLevelLog)
 
-            Call UpdateJob(strJobGUID, True)
+            Call UpdateJob(strJobGUID, Not OmniPage.ProcessDocument(strJobGUID, strFileName, strCatalogID, intPageNo))
 
         Catch ex As Exception
             Call LogEntry("Main - " & ex.Message, LogLevel.LowLevelLog)

@@ -99,8 +99,8 @@ Public Class OmniPage
                 End If
 
                 objNode = objXML.GetElementsByTagName("theoreticalPage").Item(0)
-                intWidth = objNode.Attributes.Item("width").Value
-                intHeight = objNode.Attributes.Item("height").Value
+                intWidth = objNode.Attributes.ItemOf("width").Value
+                intHeight = objNode.Attributes.ItemOf("height").Value
 
                 dblScalePercentageX = intCanvasX / intWidth
                 dblScalePercentageY = intCanvasY / intHeight
@@ -158,10 +158,10 @@ Public Class OmniPage
                     ' Maps converter units to the resized page, then shifts by the offset. For
                     ' example, l=1000, width 2000, resized 400, offset 22 gives 222. Int rounds
                     ' down.
-                    intX = Int(CDbl(objNode.Attributes.Item("l").Value) / intWidth * intResizedWidth) + intOffsetX
-                    intY = Int(CDbl(objNode.Attributes.Item("t").Value) / intHeight * intResizedHeight) + intOffsetY
-                    intRight = Int(CDbl(objNode.Attributes.Item("r").Value) / intWidth * intResizedWidth) + intOffsetX
-                    intBottom = Int(CDbl(objNode.Attributes.Item("b").Value) / intHeight * intResizedHeight) + intOffsetY
+                    intX = Int(CDbl(objNode.Attributes.ItemOf("l").Value) / intWidth * intResizedWidth) + intOffsetX
+                    intY = Int(CDbl(objNode.Attributes.ItemOf("t").Value) / intHeight * intResizedHeight) + intOffsetY
+                    intRight = Int(CDbl(objNode.Attributes.ItemOf("r").Value) / intWidth * intResizedWidth) + intOffsetX
+                    intBottom = Int(CDbl(objNode.Attributes.ItemOf("b").Value) / intHeight * intResizedHeight) + intOffsetY
 
                     Call UpdateSpots(CatalogID, i, intX, intY, intRight, intBottom, strText)
                 Next
@@ -172,10 +172,10 @@ Public Class OmniPage
 
                 Call LogEntry("Page " & i & " - " & (Now() - dtmElapsed).ToString(), LogLevel.LowLevelLog)
 
-                ' Progress uses the second half of the range. With four pages starting at 1, page
-                ' 1 gives 5 of 8 (62.5%) and page 4 gives 100. CurrentPage receives the page
-                ' count.
-                UpdateJob(GUID, intTotalPages, i + intTotalPages, intTotalPages * 2)
+                ' Progress uses the second half of the range. With four pages, the first gives 5
+                ' of 8 (62.5%) and the fourth gives 100, whatever PageNo is. CurrentPage receives
+                ' the page count.
+                UpdateJob(GUID, intTotalPages, i - PageNo + 1 + intTotalPages, intTotalPages * 2)
             Next
         Catch ex As Exception
             Call LogEntry(ex.Message, LogLevel.LowLevelLog)

@@ -20,13 +20,7 @@ Namespace Global.LiveDBLayer
         ''' Runs a statement. On failure returns False and leaves the error in ADOErrors.
         ''' </summary>
         Public Function ExecuteQuery(ByVal SQL As String) As Boolean
-            Try
-                Command(SQL).ExecuteNonQuery()
-                Return True
-            Catch ex As Exception
-                ADOErrors = ex.Message
-                Return False
-            End Try
+            Return Run(Sub() Command(SQL).ExecuteNonQuery())
         End Function
 
         ''' <summary>
@@ -34,9 +28,12 @@ Namespace Global.LiveDBLayer
         ''' holds. On failure returns False and leaves the error in ADOErrors.
         ''' </summary>
         Public Function CreateDataSet(ByVal SQL As String, ByVal Data As DataSet) As Boolean
+            Return Run(Sub() Call New MySqlDataAdapter(Command(SQL)).Fill(Data))
+        End Function
+
+        Private Function Run(ByVal Work As Action) As Boolean
             Try
-                Dim objAdapter As New MySqlDataAdapter(Command(SQL))
-                objAdapter.Fill(Data)
+                Work()
                 Return True
             Catch ex As Exception
                 ADOErrors = ex.Message

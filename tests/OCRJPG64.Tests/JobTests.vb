@@ -37,8 +37,9 @@ Public Class JobTests
         RunJob(mstrJobGUID, strImage, mintCatalogID, "3")
         File.Delete(strImage)
 
-        Assert.Equal("Finished", JobRow()("Status"))
-        Assert.Equal(100.0, CDbl(JobRow()("StatusPercent")))
+        Dim objJob As DataRow = JobRow()
+        Assert.Equal("Finished", objJob("Status"))
+        Assert.Equal(100.0, CDbl(objJob("StatusPercent")))
         Dim objSpots As DataTable = Query("SELECT h.Coordinates, h.Custom_1 FROM CatalogPages p JOIN CatalogHotSpots h ON h.Page_ID = p.ID WHERE p.Catalog_OID = @p0 AND p.PageNo = 3", mintCatalogID)
         Dim strTexts = objSpots.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("Custom_1"))).ToList()
         Assert.Contains("QUICK BROWN FOX", strTexts)
@@ -57,15 +58,17 @@ Public Class JobTests
     Public Sub AnImageThatCannotBeReadEndsTheJobAsError()
         RunJob(mstrJobGUID, Path.Combine(Path.GetTempPath(), "no-such-image.jpg"), mintCatalogID)
 
-        Assert.Equal("Error", JobRow()("Status"))
-        Assert.Equal(100.0, CDbl(JobRow()("StatusPercent")))
+        Dim objJob As DataRow = JobRow()
+        Assert.Equal("Error", objJob("Status"))
+        Assert.Equal(100.0, CDbl(objJob("StatusPercent")))
     End Sub
 
     <Fact>
     Public Sub FewerThanThreeArgumentsLeaveTheJobAsItWas()
         RunJob(mstrJobGUID, Path.Combine(Path.GetTempPath(), "no-such-image.jpg"))
 
-        Assert.Equal("Queued", JobRow()("Status"))
-        Assert.Equal(0.0, CDbl(JobRow()("StatusPercent")))
+        Dim objJob As DataRow = JobRow()
+        Assert.Equal("Queued", objJob("Status"))
+        Assert.Equal(0.0, CDbl(objJob("StatusPercent")))
     End Sub
 End Class

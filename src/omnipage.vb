@@ -272,6 +272,9 @@ Public Class OmniPage
         Exit Sub
 Errorhandler:
         Call LogEntry(Err.Description, LogLevel.LowLevelLog)
+        If Not objDBLayer.Connection Is Nothing Then
+            objDBLayer.Connection.Dispose()
+        End If
     End Sub
 
     ''' <summary>

@@ -34,7 +34,7 @@ Public Class OmniPage
         ' A fresh file name for each call keeps concurrent jobs sharing AppPath from overwriting
         ' each other's converter output. The same file is reused for every page and deleted after
         ' each one.
-        Dim strCounter As String = System.Guid.NewGuid.ToString & ".xml"
+        Dim strXMLFile As String = System.Guid.NewGuid.ToString & ".xml"
         Dim dtmElapsed As DateTime
         Dim intCanvasX As Integer
         Dim intCanvasY As Integer
@@ -72,9 +72,9 @@ Public Class OmniPage
                 dtmElapsed = Now()
 
                 objPage.Recognize()
-                objPage.ConvertResults(AppPath() & strCounter, objEngine.Converters.Item("Converters.Text.xml"))
+                objPage.ConvertResults(AppPath() & strXMLFile, objEngine.Converters.Item("Converters.Text.xml"))
                 objXML = New XmlDocument
-                objXML.Load(AppPath() & strCounter)
+                objXML.Load(AppPath() & strXMLFile)
 
                 Call LogEntry(FileName, LogLevel.LowLevelLog)
 
@@ -168,7 +168,7 @@ Public Class OmniPage
 
                 objXML = Nothing
 
-                File.Delete(AppPath() & strCounter)
+                File.Delete(AppPath() & strXMLFile)
 
                 Call LogEntry("Page " & i & " - " & (Now() - dtmElapsed).ToString(), LogLevel.LowLevelLog)
 

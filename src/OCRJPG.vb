@@ -1,5 +1,3 @@
-Imports System.Configuration
-Imports System.IO
 Imports System.Xml.XPath
 Imports LiveDBLayer
 Imports IproPlus
@@ -12,10 +10,8 @@ Module OCRJPG
         Dim strJobGUID As String
         Dim strFileName As String
         Dim strCatalogID As String
-        Dim objFileInfo As FileInfo
 
         Dim intPageNo As Integer
-        Dim objSettings As AppSettingsReader = New AppSettingsReader
 
         Try
             ' Arguments are positional: job id, image file, catalogue id, then an optional page

@@ -27,8 +27,6 @@ Public Class OmniPage
         Dim intBottom As Integer
         Dim intWidth As Integer
         Dim intHeight As Integer
-        Dim dblScalePercentageX As Double
-        Dim dblScalePercentageY As Double
         Dim strText As String
         Dim intTotalPages As Integer
         ' A fresh file name for each call keeps concurrent jobs sharing AppPath from overwriting
@@ -102,8 +100,6 @@ Public Class OmniPage
                 intWidth = objNode.Attributes.ItemOf("width").Value
                 intHeight = objNode.Attributes.ItemOf("height").Value
 
-                dblScalePercentageX = intCanvasX / intWidth
-                dblScalePercentageY = intCanvasY / intHeight
                 objTextNodes = objXML.GetElementsByTagName("para")
 
                 ImageManipulation.ProportionallyResize(intWidth, intHeight, intCanvasX, intCanvasY, intResizedWidth, intResizedHeight, True)

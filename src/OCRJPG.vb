@@ -1,6 +1,4 @@
-Imports System.Xml.XPath
 Imports LiveDBLayer
-Imports IproPlus
 ''' <summary>
 ''' Console job; every failure is written to the log and never raised, so the process exit code does
 ''' not reflect success.

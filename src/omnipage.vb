@@ -2,8 +2,6 @@ Imports System.IO
 Imports IproPlus
 Imports System.Xml
 Imports LiveDBLayer
-Imports System.Drawing.Image
-Imports System.Drawing.Bitmap
 Imports System.Configuration
 
 ''' <summary>
